@@ -1,0 +1,1 @@
+var homeImage = "./images/home.png";

@@ -1,0 +1,1 @@
+// Stands in for the admin files of the calling site creator program.
