@@ -524,7 +524,6 @@ Public Class adminGenerator
             htmlPage = htmlPage & "<input id=""HiddenHTMLPage"" name=""HiddenHTMLPage"" type=""hidden"" value=""../" & fileName & """ />" & vbCrLf
             htmlPage = htmlPage & "<input id=""HiddenXMLPage"" name=""HiddenXMLPage"" type=""hidden"" value=""./" & LiteFileName & ".xml"" />" & vbCrLf
             htmlPage = htmlPage & "<input id=""HiddenBackPage"" name=""HiddenBackPage"" type=""hidden"" value=""./manage.php"" />" & vbCrLf
-            htmlPage = htmlPage & "</form>" & vbCrLf
             htmlPage = htmlPage & "" & vbCrLf
             htmlPage = htmlPage & "<div id=""Container"">" & vbCrLf
             htmlPage = htmlPage & "  <div id=""ContentTop""></div>" & vbCrLf
@@ -577,6 +576,7 @@ Public Class adminGenerator
             htmlPage = htmlPage & "<br />" & vbCrLf
             htmlPage = htmlPage & "<div style=""position:relative;float:left;"">" & vbCrLf
             BodyEnd &= "</div>" & vbCrLf
+            BodyEnd &= "</form>" & vbCrLf
             BodyEnd = BodyEnd & tempStr & vbCrLf
             BodyEnd &= "</html>" & vbCrLf
 

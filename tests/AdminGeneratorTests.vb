@@ -101,10 +101,11 @@ Public Class AdminGeneratorTests
         Assert.Contains("<a href=""../contact.html"">Contact</a>", page)
         Assert.DoesNotContain("mail.php", page)
 
-        Assert.Contains("<form id=""FormUpdateXMLHTML"" method=""post"" action=""./updatePage.php"">", page)
-        Assert.Contains("<input id=""HiddenHTMLPage"" name=""HiddenHTMLPage"" type=""hidden"" value=""../index.html"" />", page)
-        Assert.Contains("<input id=""LMTextTitle"" name=""LMTextTitle"" type=""text"" value=""<?php $manager->writeXMLValue(""LMTextTitle""); ?>""", page)
-        Assert.Contains("<div id='Text1'><textarea id='TAText1' name='TAText1'> " & vbCrLf & "<?php $manager->writeXMLValue(""Text1""); ?>", page)
+        Dim form As String = page.Substring(page.IndexOf("<form id=""FormUpdateXMLHTML"" method=""post"" action=""./updatePage.php"">"))
+        form = form.Substring(0, form.IndexOf("</form>"))
+        Assert.Contains("<input id=""HiddenHTMLPage"" name=""HiddenHTMLPage"" type=""hidden"" value=""../index.html"" />", form)
+        Assert.Contains("<input id=""LMTextTitle"" name=""LMTextTitle"" type=""text"" value=""<?php $manager->writeXMLValue(""LMTextTitle""); ?>""", form)
+        Assert.Contains("<div id='Text1'><textarea id='TAText1' name='TAText1'> " & vbCrLf & "<?php $manager->writeXMLValue(""Text1""); ?>", form)
 
         Assert.Equal("var img = ""../images/a.png"";" & vbCrLf, readAdmin("index.js"))
     End Sub
