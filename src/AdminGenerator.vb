@@ -219,9 +219,8 @@ Public Class adminGenerator
         Dim pess As Integer = 0
         pess = InStr(bodyTag, "bgcolor=")
         If pess Then
-            bodyTag = bodyTag.Substring(pess - 1)
-            bodyTag = bodyTag.Substring(10)
-            bodyTag = bodyTag.Substring(0, 6)
+            bodyTag = bodyTag.Substring(pess + 7).TrimStart(""""c, "#"c)
+            bodyTag = bodyTag.Split(""""c, " "c, ">"c)(0)
             Return bodyTag
         Else
             Return ""
@@ -448,7 +447,7 @@ Public Class adminGenerator
                 End If
                 tempStr = fileReader.ReadLine()
                 countDiv(div_count, tempStr)
-            Loop Until tempStr.StartsWith("</body")
+            Loop Until InStr(tempStr, "</body")
 
             'generation du xml
             xml &= "</page>"

@@ -104,6 +104,11 @@ Public Class AdminGeneratorTests
         Assert.Contains("<div id='Text1'><textarea id='TAText1' name='TAText1'> " & vbCrLf & "<?php $manager->writeXMLValue(""Text1""); ?>", form)
 
         Assert.Equal("var img = ""../images/a.png"";" & vbCrLf, readAdmin("index.js"))
+
+        IO.File.WriteAllText(projectPath & "Web/short.html", "<title>Short</title>" & vbCrLf & "<body bgcolor=""#FFF"">" & vbCrLf _
+            & "<p>Text</p>" & vbCrLf & "<p>End</p></body>" & vbCrLf & "</html>" & vbCrLf)
+        Assert.True(generator.GeneratePHPAdminPage("short.html"))
+        Assert.Contains("<p>Text</p>", readAdmin("short.php"))
     End Sub
 
     <Fact>
