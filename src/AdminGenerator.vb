@@ -196,13 +196,13 @@ Public Class adminGenerator
     ''' <remarks></remarks>
     Private Function getIdFromDivTag(ByVal divTag As String) As String
         divTag = divTag.TrimStart
-        Dim pess As Integer = 0
-        pess = InStr(divTag.ToLower, "<div id='")
-        If pess Then
-            pess += 8
-            divTag = divTag.Substring(pess)
-            pess = InStr(divTag, "'")
-            divTag = divTag.Substring(0, pess - 1)
+        Dim pos As Integer = 0
+        pos = InStr(divTag.ToLower, "<div id='")
+        If pos Then
+            pos += 8
+            divTag = divTag.Substring(pos)
+            pos = InStr(divTag, "'")
+            divTag = divTag.Substring(0, pos - 1)
             Return divTag
         Else
             Return ""
@@ -216,10 +216,10 @@ Public Class adminGenerator
     ''' <returns>Color of the body tag</returns>
     ''' <remarks></remarks>
     Private Function getColorFromBodyTag(ByVal bodyTag As String) As String
-        Dim pess As Integer = 0
-        pess = InStr(bodyTag, "bgcolor=")
-        If pess Then
-            bodyTag = bodyTag.Substring(pess + 7).TrimStart(""""c, "#"c)
+        Dim pos As Integer = 0
+        pos = InStr(bodyTag, "bgcolor=")
+        If pos Then
+            bodyTag = bodyTag.Substring(pos + 7).TrimStart(""""c, "#"c)
             bodyTag = bodyTag.Split(""""c, " "c, ">"c)(0)
             Return bodyTag
         Else
@@ -631,10 +631,10 @@ Public Class adminGenerator
     Private Function checkIfFramedPage(ByVal fileName As String) As Boolean
         If IO.File.Exists(processPath & fileName) Then
             Dim fileReader As New System.IO.StreamReader(processPath & fileName, System.Text.Encoding.UTF8)
-            Dim pess As Integer = InStr(fileReader.ReadToEnd, "FRAME SRC=""")
+            Dim pos As Integer = InStr(fileReader.ReadToEnd, "FRAME SRC=""")
             fileReader.Close()
 
-            If pess = 0 Then
+            If pos = 0 Then
                 Return False
             Else
                 Return True
