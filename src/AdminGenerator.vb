@@ -135,27 +135,27 @@ Public Class adminGenerator
     Public Function GenerateManage(ByVal Files() As IO.FileInfo) As Boolean
         Dim i As Integer
 
-        Dim Ftp As String
-        Dim FtpHead As String
-        Dim FtpBottom As String
+        Dim PageLinks As String
+        Dim PageHead As String
+        Dim PageBottom As String
 
-        Ftp = ""
-        FtpHead = ""
-        FtpBottom = ""
+        PageLinks = ""
+        PageHead = ""
+        PageBottom = ""
 
-        FtpHead &= Me.sessionCheck & vbCrLf
+        PageHead &= Me.sessionCheck & vbCrLf
 
-        FtpHead = FtpHead & "<!DOCTYPE html PUBLIC ""-//W3C//DTD XHTML 1.0 Transitional//EN"" ""http://www.w3.org/TR/xhtml1/DTD/xhtml1-transitional.dtd"">" & vbCrLf
-        FtpHead += "<html xmlns=""http://www.w3.org/1999/xhtml"" >" & vbCrLf
-        FtpHead += "<head>" & vbCrLf
-        FtpHead += "<title>Manage</title>" & vbCrLf
-        FtpHead += "<meta http-equiv=""Content-Type"" content=""text/html; charset=UTF-8"">" & vbCrLf & "<meta http-equiv=""imagetoolbar"" content=""no"">" & vbCrLf & "<meta http-equiv=""imagetoolbar"" content=""false"">" & vbCrLf & vbCrLf
-        FtpHead += "<script type=""text/javascript"" src=""sitecreator.js""></script><noscript><br /></noscript>" & vbCrLf & "<LINK rel=""stylesheet"" type=""text/css"" href=""css/style01.css"">" & vbCrLf & "</head>" & vbCrLf & vbCrLf
-        FtpHead += "<body class='bodySC'>" & vbCrLf & "    " & vbTab & "<div id=""Container"">" & vbCrLf & vbCrLf & "         <!-- CADRE GESTION -->" & vbCrLf & "        <div id=""ContentTop""></div>" & vbCrLf & "        <div id=""Content"">" & vbCrLf
+        PageHead = PageHead & "<!DOCTYPE html PUBLIC ""-//W3C//DTD XHTML 1.0 Transitional//EN"" ""http://www.w3.org/TR/xhtml1/DTD/xhtml1-transitional.dtd"">" & vbCrLf
+        PageHead += "<html xmlns=""http://www.w3.org/1999/xhtml"" >" & vbCrLf
+        PageHead += "<head>" & vbCrLf
+        PageHead += "<title>Manage</title>" & vbCrLf
+        PageHead += "<meta http-equiv=""Content-Type"" content=""text/html; charset=UTF-8"">" & vbCrLf & "<meta http-equiv=""imagetoolbar"" content=""no"">" & vbCrLf & "<meta http-equiv=""imagetoolbar"" content=""false"">" & vbCrLf & vbCrLf
+        PageHead += "<script type=""text/javascript"" src=""sitecreator.js""></script><noscript><br /></noscript>" & vbCrLf & "<LINK rel=""stylesheet"" type=""text/css"" href=""css/style01.css"">" & vbCrLf & "</head>" & vbCrLf & vbCrLf
+        PageHead += "<body class='bodySC'>" & vbCrLf & "    " & vbTab & "<div id=""Container"">" & vbCrLf & vbCrLf & "         <!-- CADRE GESTION -->" & vbCrLf & "        <div id=""ContentTop""></div>" & vbCrLf & "        <div id=""Content"">" & vbCrLf
 
-        FtpHead += "        " & vbTab & "     <div id=""TitleBar"" class=""Gestion"">" & vbCrLf & "                    <div align=right style=""padding-right:150px;padding-top:20px;"">" & vbCrLf & "                        <a style=""color:white; font-family:Arial; font-size:10px;"" href=""logout.php"">D&eacute;connexion</a>" & vbCrLf
+        PageHead += "        " & vbTab & "     <div id=""TitleBar"" class=""Gestion"">" & vbCrLf & "                    <div align=right style=""padding-right:150px;padding-top:20px;"">" & vbCrLf & "                        <a style=""color:white; font-family:Arial; font-size:10px;"" href=""logout.php"">D&eacute;connexion</a>" & vbCrLf
 
-        FtpHead += "                    </div>" & vbCrLf & "                 </div>" & vbCrLf & "                 <!-- Cadre Blanc -->" & vbCrLf & "                 <div id=""Box960"">" & vbCrLf & "                 " & vbTab & "<h1 style=""color:#000000;"">Liste des pages</h1>" & vbCrLf & "                 " & vbTab & "<h2>Editez les pages de votre site Internet </h2>" & vbCrLf & vbTab & vbTab & vbTab & vbTab & vbTab & "<!-- Liste des pages -->" & vbCrLf & "                    <div style=""width:960px;float:left;padding-top:20px;padding-bottom:20px;padding-left:30px; ""> " & vbCrLf
+        PageHead += "                    </div>" & vbCrLf & "                 </div>" & vbCrLf & "                 <!-- Cadre Blanc -->" & vbCrLf & "                 <div id=""Box960"">" & vbCrLf & "                 " & vbTab & "<h1 style=""color:#000000;"">Liste des pages</h1>" & vbCrLf & "                 " & vbTab & "<h2>Editez les pages de votre site Internet </h2>" & vbCrLf & vbTab & vbTab & vbTab & vbTab & vbTab & "<!-- Liste des pages -->" & vbCrLf & "                    <div style=""width:960px;float:left;padding-top:20px;padding-bottom:20px;padding-left:30px; ""> " & vbCrLf
 
         For i = 0 To Files.Length - 1
             If Files(i).Name <> "lmpasswdlg.html" And Files(i).Name <> "lmpasswerror.html" _
@@ -165,14 +165,14 @@ Public Class adminGenerator
                 pos = InStr(Files(i).Name, ".htm") - 1
                 str = Files(i).Name.Substring(0, pos)
                 If checkIfFramedPage(Files(i).Name) = False Then
-                    Ftp &= "                             <a href='" & str & ".php' style=""color:#777777; font-family:Arial; font-size:20px;"">" & str & "</a><br />" & vbCrLf
+                    PageLinks &= "                             <a href='" & str & ".php' style=""color:#777777; font-family:Arial; font-size:20px;"">" & str & "</a><br />" & vbCrLf
                 End If
             End If
         Next
 
         'suite footer
-        FtpBottom &= "                    </div>" & vbCrLf & vbCrLf & "                 <div id=""Box960Bottom""></div>" & vbCrLf & "                 <div id=""BoxBlack"" style=""padding-left:10px; padding-top:10px;"">" & vbCrLf & vbCrLf & "                    <table>" & vbCrLf & "                    <tr>" & vbCrLf & "                    <td style=""width:700px;"">" & vbCrLf & "                    </td>" & vbCrLf
-        FtpBottom &= "                   </table>" & vbCrLf & "                 </div>" & vbCrLf & vbCrLf & "            </div>" & vbCrLf & "        <div id=""ContentBottom""></div>" & vbCrLf & "   </div>" & vbCrLf & "</body> " & vbCrLf & vbCrLf & "</html> " & vbCrLf
+        PageBottom &= "                    </div>" & vbCrLf & vbCrLf & "                 <div id=""Box960Bottom""></div>" & vbCrLf & "                 <div id=""BoxBlack"" style=""padding-left:10px; padding-top:10px;"">" & vbCrLf & vbCrLf & "                    <table>" & vbCrLf & "                    <tr>" & vbCrLf & "                    <td style=""width:700px;"">" & vbCrLf & "                    </td>" & vbCrLf
+        PageBottom &= "                   </table>" & vbCrLf & "                 </div>" & vbCrLf & vbCrLf & "            </div>" & vbCrLf & "        <div id=""ContentBottom""></div>" & vbCrLf & "   </div>" & vbCrLf & "</body> " & vbCrLf & vbCrLf & "</html> " & vbCrLf
 
         Dim fileWriteMode As OpenMode = OpenMode.Output
         Dim fileFullPath As String = Me.processPath & "admin\manage.php"
@@ -181,7 +181,7 @@ Public Class adminGenerator
         FileOpen(fileNumber, fileFullPath, fileWriteMode, _
                 OpenAccess.Write, OpenShare.LockWrite)
 
-        Print(fileNumber, FtpHead & Ftp & FtpBottom)
+        Print(fileNumber, PageHead & PageLinks & PageBottom)
 
         FileClose(fileNumber)
 
@@ -344,12 +344,12 @@ Public Class adminGenerator
            & vbTab & "</data>" & vbCrLf
 
         Dim tempStr As String
-        Dim StrSearch2 As String
-        Dim FtpIntroScripts As String
+        Dim BodyContent As String
+        Dim IntroScripts As String
 
         'initialisation internal variables
-        StrSearch2 = ""
-        FtpIntroScripts = ""
+        BodyContent = ""
+        IntroScripts = ""
 
         Dim fileReader As New System.IO.StreamReader(processPath & fileName, System.Text.Encoding.UTF8)
         tempStr = ""
@@ -369,7 +369,7 @@ Public Class adminGenerator
                    & vbTab & "</element>" & vbCrLf
             ElseIf tempStr.StartsWith("<script") Then
                 tempStr = tempStr.Replace("""./", """../")
-                FtpIntroScripts &= tempStr & vbCrLf
+                IntroScripts &= tempStr & vbCrLf
             End If
         End While
 
@@ -410,9 +410,9 @@ Public Class adminGenerator
                        & vbTab & "</element>" & vbCrLf
 
                     'generation manage page php
-                    StrSearch2 &= SpaceStr & "<div id='" & idTag & "'><textarea id='TA" & idTag & "' name='TA" & idTag & "'> " & vbCrLf
-                    StrSearch2 &= SpaceStr & "<?php $manager->writeXMLValue(""" & idTag & """); ?>" & vbCrLf
-                    StrSearch2 &= SpaceStr & "</textarea></div>" & vbCrLf
+                    BodyContent &= SpaceStr & "<div id='" & idTag & "'><textarea id='TA" & idTag & "' name='TA" & idTag & "'> " & vbCrLf
+                    BodyContent &= SpaceStr & "<?php $manager->writeXMLValue(""" & idTag & """); ?>" & vbCrLf
+                    BodyContent &= SpaceStr & "</textarea></div>" & vbCrLf
 
                     tempStr = fileReader.ReadLine()
                     countDiv(div_count, tempStr)
@@ -436,14 +436,14 @@ Public Class adminGenerator
 
                     If tempStr.StartsWith("<script") And InStr(tempStr, "./" & fileBaseName & ".js") Then
                         tempStr = "<script type=""text/javascript"" src=""./" & LiteFileName & ".js""></script>"
-                        StrSearch2 &= tempStr & vbCrLf
+                        BodyContent &= tempStr & vbCrLf
                     Else
                         tempStr = tempStr.Replace("""./", """../" & onlyFilePath)
-                        StrSearch2 &= tempStr & vbCrLf
+                        BodyContent &= tempStr & vbCrLf
                     End If
 
                 Else
-                    StrSearch2 &= tempStr & vbCrLf
+                    BodyContent &= tempStr & vbCrLf
                 End If
                 tempStr = fileReader.ReadLine()
                 countDiv(div_count, tempStr)
@@ -474,7 +474,7 @@ Public Class adminGenerator
             htmlPage = htmlPage & "<script type=""text/javascript"" src=""jquery-1.4.2.min.js""></script>" & vbCrLf
             htmlPage = htmlPage & "<script type=""text/javascript"" src=""sitecreator.js""></script><noscript><br /></noscript>" & vbCrLf
             htmlPage = htmlPage & "</head>" & vbCrLf & vbCrLf
-            htmlPage = htmlPage & FtpIntroScripts
+            htmlPage = htmlPage & IntroScripts
             htmlPage = htmlPage & "<script type=""text/javascript"">function LMObjectClick(id,idxbr){return false;}</script>" & vbCrLf
             htmlPage = htmlPage & "<script type=""text/javascript"" src=""./jscripts/tiny_mce/tiny_mce.js""></script>" & vbCrLf
             htmlPage = htmlPage & "<script type=""text/javascript""> " & vbCrLf
@@ -593,7 +593,7 @@ Public Class adminGenerator
 
             Dim fileNamePHP As String = Me.processPath & "admin\" & LiteFileName & ".php"
             Dim writerPHP As New System.IO.StreamWriter(fileNamePHP, False, System.Text.ASCIIEncoding.UTF8)
-            writerPHP.Write(htmlPage & StrSearch2 & BodyEnd)
+            writerPHP.Write(htmlPage & BodyContent & BodyEnd)
             writerPHP.Close()
 
             fileReader.Close()
