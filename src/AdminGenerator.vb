@@ -43,7 +43,7 @@ Public Class adminGenerator
 
         fullFilePath = Me.processPath & "admin\password.php"
 
-        Dim writer As New System.IO.StreamWriter(fullFilePath, False, System.Text.ASCIIEncoding.UTF8)
+        Dim writer As New System.IO.StreamWriter(fullFilePath, False, System.Text.Encoding.UTF8)
         writer.Write(processedFile)
         writer.Close()
     End Sub
@@ -121,7 +121,7 @@ Public Class adminGenerator
 
         fullFilePath = Me.processPath & "admin\index.html"
 
-        Dim writer As New System.IO.StreamWriter(fullFilePath, False, System.Text.ASCIIEncoding.UTF8)
+        Dim writer As New System.IO.StreamWriter(fullFilePath, False, System.Text.Encoding.UTF8)
         writer.Write(processedFile)
         writer.Close()
     End Sub
@@ -587,12 +587,12 @@ Public Class adminGenerator
             xml = HTMLSpecialChars(xml)
 
             Dim fileNameXML As String = Me.processPath & "admin\" & LiteFileName & ".xml"
-            Dim writerXML As New System.IO.StreamWriter(fileNameXML, False, System.Text.ASCIIEncoding.UTF8)
+            Dim writerXML As New System.IO.StreamWriter(fileNameXML, False, System.Text.Encoding.UTF8)
             writerXML.Write(xml)
             writerXML.Close()
 
             Dim fileNamePHP As String = Me.processPath & "admin\" & LiteFileName & ".php"
-            Dim writerPHP As New System.IO.StreamWriter(fileNamePHP, False, System.Text.ASCIIEncoding.UTF8)
+            Dim writerPHP As New System.IO.StreamWriter(fileNamePHP, False, System.Text.Encoding.UTF8)
             writerPHP.Write(htmlPage & BodyContent & BodyEnd)
             writerPHP.Close()
 
@@ -604,7 +604,7 @@ Public Class adminGenerator
             Dim jsDestFileName As String = Me.processPath & "admin\" & jsFileName
             If System.IO.File.Exists(jsSourceFileName) Then
                 Dim fileJSReader As New System.IO.StreamReader(jsSourceFileName, System.Text.Encoding.UTF8)
-                Dim fileJSWriter As New System.IO.StreamWriter(jsDestFileName, False, System.Text.ASCIIEncoding.UTF8)
+                Dim fileJSWriter As New System.IO.StreamWriter(jsDestFileName, False, System.Text.Encoding.UTF8)
 
                 While Not fileJSReader.EndOfStream
                     tempStr = fileJSReader.ReadLine()
