@@ -389,9 +389,8 @@ Public Class adminGenerator
             Do
                 If tempStr.TrimStart.StartsWith("<div id='Text") Then
 
-                    Dim numSpace As Integer = tempStr.Count
                     Dim SpaceStr As String = ""
-                    For i As Integer = 0 To numSpace - 1
+                    For i As Integer = 0 To tempStr.Length - 1
                         If tempStr(i) = " " Then
                             SpaceStr += " "
                         Else
